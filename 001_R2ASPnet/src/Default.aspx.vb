@@ -22,13 +22,13 @@ Partial Public Class _Default
     ''' ROCKEY2_*_WRITE_PROTECT values.
     ''' </summary>
     Public Declare Function RY2_GenUID Lib "ROCKEY2.DLL" Alias "RY2_GenUID" _
-    (ByVal hndl As Integer, ByRef uid As Integer, ByRef seed As String, ByVal isProtect As Integer) As Integer
+    (ByVal hndl As Integer, ByRef uid As Integer, ByVal seed As String, ByVal isProtect As Integer) As Integer
 
     Public Declare Function RY2_Read Lib "ROCKEY2.DLL" Alias "RY2_Read" _
-    (ByVal hndl As Integer, ByVal block_index As Short, ByRef buffer512 As String) As Integer
+    (ByVal hndl As Integer, ByVal block_index As Short, ByVal buffer512 As String) As Integer
 
     Public Declare Function RY2_Write Lib "ROCKEY2.DLL" Alias "RY2_Write" _
-    (ByVal hndl As Integer, ByVal block_index As Short, ByRef buffer512 As String) As Integer
+    (ByVal hndl As Integer, ByVal block_index As Short, ByVal buffer512 As String) As Integer
 
     Public Const AUTO_MODE As Short = &H0S           '//automatic find mode
     ''' <summary>

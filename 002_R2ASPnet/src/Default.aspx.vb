@@ -10,9 +10,9 @@ Partial Public Class _Default
     Public Declare Function RY2_Find Lib "ROCKEY2.DLL" () As Integer
     Public Declare Function RY2_Open Lib "ROCKEY2.DLL" (ByVal mode As Integer, ByVal uid As Integer, ByRef hid As Integer) As Integer
     Public Declare Sub RY2_Close Lib "ROCKEY2.DLL" (ByVal hndl As Integer)
-    Public Declare Function RY2_GenUID Lib "ROCKEY2.DLL" (ByVal hndl As Integer, ByRef uid As Integer, ByRef seed As String, ByVal isProtect As Integer) As Integer
-    Public Declare Function RY2_Read Lib "ROCKEY2.DLL" (ByVal hndl As Integer, ByVal block_index As Short, ByRef buffer512 As String) As Integer
-    Public Declare Function RY2_Write Lib "ROCKEY2.DLL" (ByVal hndl As Integer, ByVal block_index As Short, ByRef buffer512 As String) As Integer
+    Public Declare Function RY2_GenUID Lib "ROCKEY2.DLL" (ByVal hndl As Integer, ByRef uid As Integer, ByVal seed As String, ByVal isProtect As Integer) As Integer
+    Public Declare Function RY2_Read Lib "ROCKEY2.DLL" (ByVal hndl As Integer, ByVal block_index As Short, ByVal buffer512 As String) As Integer
+    Public Declare Function RY2_Write Lib "ROCKEY2.DLL" (ByVal hndl As Integer, ByVal block_index As Short, ByVal buffer512 As String) As Integer
 
 
     'mode
