@@ -110,7 +110,7 @@ Partial Public Class _Default
         End If
     End Sub
 
-    Protected Sub btnRead_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnRead.Click
+    Protected Sub btnWrite_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnWrite.Click
         retcode = RY2_Find()
         If retcode < 0 Then
             List1.Items.Add("No Find rockey2 " & Hex(retcode))
@@ -148,7 +148,7 @@ Partial Public Class _Default
         End If
     End Sub
 
-    Protected Sub btnWrite_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnWrite.Click
+    Protected Sub btnRead_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnRead.Click
         retcode = RY2_Find()
         If retcode < 0 Then
             List1.Items.Add("No Find rockey2 " & Hex(retcode))
