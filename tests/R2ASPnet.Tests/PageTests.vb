@@ -1,4 +1,4 @@
-' The prompts of both parts open on displays that one xdotool drives at a time.
+' One test at a time: each answers just the prompts that its own press opens.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
