@@ -85,6 +85,7 @@ Partial Public Class _Default
         retcode = RY2_Find()
                 If retcode < 0 Then
                     Response.Write("No Find rockey2 " & Hex(retcode) & "<br />")
+                    Exit Sub
                 End If
                 If retcode = 0 Then
                     Response.Write("No Find rockey2 " & Hex(retcode) & "<br />")
@@ -103,6 +104,7 @@ Partial Public Class _Default
                         retcode = RY2_GenUID(hndl, uid, seed, 0)
                         If retcode < 0 Then
                             Response.Write("GenUID Error " & Hex(retcode) & "<br />")
+                            RY2_Close(hndl)
                         Else
                             Response.Write("GunUID OK :" & uid)
                             RY2_Close(hndl)
@@ -116,6 +118,7 @@ Partial Public Class _Default
         retcode = RY2_Find()
                 If retcode < 0 Then
                     Response.Write("No Find rockey2 " & Hex(retcode) & "<br />")
+                    Exit Sub
                 End If
                 If retcode = 0 Then
                     Response.Write("No find rockey2: " & Hex(retcode) & "<br />")
@@ -142,6 +145,7 @@ Partial Public Class _Default
                         retcode = RY2_Write(hndl, block_index, stri)
                         If retcode < 0 Then
                             Response.Write("Error: " & Hex(retcode) & "<br />")
+                            RY2_Close(hndl)
                         Else
                             Response.Write("Write:  " & stri)
                             RY2_Close(hndl)
@@ -154,6 +158,7 @@ Partial Public Class _Default
         retcode = RY2_Find()
                 If retcode < 0 Then
                     Response.Write("No Find rockey2 " & Hex(retcode) & "<br />")
+                    Exit Sub
                 End If
                 If retcode = 0 Then
                     Response.Write("No find rockey2: " & Hex(retcode) & "<br />")
@@ -175,6 +180,7 @@ Partial Public Class _Default
                         retcode = RY2_Read(hndl, block_index, buff)
                         If retcode < 0 Then
                             Response.Write("Error: " & Hex(retcode) & "<br />")
+                            RY2_Close(hndl)
                         Else
                             Response.Write("Read:  " & buff)
                             RY2_Close(hndl)

@@ -4,8 +4,8 @@ Partial Public Class _Default
     Inherits System.Web.UI.Page
 
     ''' <summary>
-    ''' A zero return means no key was found. The handlers leave early on zero and log any other
-    ''' value.
+    ''' A zero return means no key was found, and a negative one is an error code. The handlers log
+    ''' the value and leave early on either.
     ''' </summary>
     Public Declare Function RY2_Find Lib "ROCKEY2.DLL" () As Integer
     Public Declare Function RY2_Open Lib "ROCKEY2.DLL" (ByVal mode As Integer, ByVal uid As Integer, ByRef hid As Integer) As Integer
@@ -82,6 +82,7 @@ Partial Public Class _Default
         retcode = RY2_Find()
         If retcode < 0 Then
             List1.Items.Add("No Find rockey2 " & Hex(retcode))
+            Exit Sub
         End If
         If retcode = 0 Then
             List1.Items.Add("No Find rockey2 " & Hex(retcode))
@@ -101,9 +102,9 @@ Partial Public Class _Default
             retcode = RY2_GenUID(hndl, uid, seed, ROCKEY2_DISABLE_WRITE_PROTECT)
             If retcode < 0 Then
                 List1.Items.Add("GenUID Error " & Hex(retcode))
+                RY2_Close(hndl)
             Else
                 List1.Items.Add("GunUID OK :" & uid)
-                ' The key is closed only on success. On a GenUID error the handle is left open.
                 RY2_Close(hndl)
                 List1.Items.Add("You must plug out Rockey2 and re-plug to enable new uid.")
             End If
@@ -114,6 +115,7 @@ Partial Public Class _Default
         retcode = RY2_Find()
         If retcode < 0 Then
             List1.Items.Add("No Find rockey2 " & Hex(retcode))
+            Exit Sub
         End If
         If retcode = 0 Then
             List1.Items.Add("No find rockey2: " & Hex(retcode))
@@ -141,6 +143,7 @@ Partial Public Class _Default
             retcode = RY2_Write(hndl, block_index, stri)
             If retcode < 0 Then
                 List1.Items.Add("Error: " & Hex(retcode))
+                RY2_Close(hndl)
             Else
                 List1.Items.Add("Write:  " & stri)
                 RY2_Close(hndl)
@@ -152,6 +155,7 @@ Partial Public Class _Default
         retcode = RY2_Find()
         If retcode < 0 Then
             List1.Items.Add("No Find rockey2 " & Hex(retcode))
+            Exit Sub
         End If
         If retcode = 0 Then
             List1.Items.Add("No find rockey2: " & Hex(retcode))
@@ -177,6 +181,7 @@ Partial Public Class _Default
             retcode = RY2_Read(hndl, block_index, buff)
             If retcode < 0 Then
                 List1.Items.Add("Error: " & Hex(retcode))
+                RY2_Close(hndl)
             Else
                 List1.Items.Add("Read:  " & buff)
                 RY2_Close(hndl)
