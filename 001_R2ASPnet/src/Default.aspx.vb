@@ -91,17 +91,15 @@ Partial Public Class _Default
                     Response.Write("No Find rockey2 " & Hex(retcode) & "<br />")
                 Else
                     Response.Write("Find rockey2 :" & Hex(retcode) & "<br />")
-                    ' Mode 0 is AUTO_MODE, and uid 0 is passed because no user ID is known before
-                    ' one is generated.
-                    retcode = RY2_Open(0, 0, hid)
+                    ' uid 0 is passed because no user ID is known before one is generated.
+                    retcode = RY2_Open(AUTO_MODE, 0, hid)
                     If retcode < 0 Then
                         Response.Write("No Open rockey2 :" & Hex(retcode) & "<br />")
                     Else
                         Response.Write("Open Rockey2:" & Hex(retcode) & "<br />")
                         hndl = retcode
                         seed = InputBox("Input,Please input seed :(eg: 12345)", , "")
-                        ' 0 is ROCKEY2_DISABLE_WRITE_PROTECT.
-                        retcode = RY2_GenUID(hndl, uid, seed, 0)
+                        retcode = RY2_GenUID(hndl, uid, seed, ROCKEY2_DISABLE_WRITE_PROTECT)
                         If retcode < 0 Then
                             Response.Write("GenUID Error " & Hex(retcode) & "<br />")
                             RY2_Close(hndl)
@@ -176,7 +174,7 @@ Partial Public Class _Default
                         block_index = Val(seed)
                         ' The buffer is filled with 512 NUL characters before the call so that it
                         ' matches the buffer512 parameter the library reads into.
-                        buff = New String(CChar(Chr(0)), 512)
+                        buff = New String(Chr(0), 512)
                         retcode = RY2_Read(hndl, block_index, buff)
                         If retcode < 0 Then
                             Response.Write("Error: " & Hex(retcode) & "<br />")
