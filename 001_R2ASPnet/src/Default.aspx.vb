@@ -135,10 +135,10 @@ Partial Public Class _Default
                     Else
                         Response.Write("Open rockey2  UID:" & uid & Hex(retcode) & "<br />")
                         hndl = retcode
-                        seed = InputBox("Input,Please input write block index(0-4)", , "")
+                        stri = InputBox("Input,Please input write block index(0-4)", , "")
                         ' The prompt asks for 0-4, but the value is passed on unchecked.
                         ' RY2ERR_WRONG_INDEX is the declared code for an invalid index.
-                        block_index = Val(seed)
+                        block_index = Val(stri)
                         stri = InputBox("Input,Please input write data :(eg:helloworld)", , "")
                         retcode = RY2_Write(hndl, block_index, stri)
                         If retcode < 0 Then
@@ -170,8 +170,8 @@ Partial Public Class _Default
                     Else
                         Response.Write("Open rockey2  UID:" & uid & Hex(retcode) & "<br />")
                         hndl = retcode
-                        seed = InputBox("Input,Please input Read  block index(0-4)", , "")
-                        block_index = Val(seed)
+                        stri = InputBox("Input,Please input Read  block index(0-4)", , "")
+                        block_index = Val(stri)
                         ' The buffer is filled with 512 NUL characters before the call so that it
                         ' matches the buffer512 parameter the library reads into.
                         buff = New String(Chr(0), 512)

@@ -135,10 +135,10 @@ Partial Public Class _Default
             List1.Items.Add("Open rockey2  UID:" & uid & Hex(retcode))
             hndl = retcode
 
-            seed = InputBox("Input,Please input write block index(0-4)")
+            stri = InputBox("Input,Please input write block index(0-4)")
             ' The Double from Val is narrowed to Short. For example, "3" gives 3, and text beyond
             ' the Short range throws OverflowException.
-            block_index = Val(seed)
+            block_index = Val(stri)
             stri = InputBox("Input,Please input write data :(eg:helloworld)")
             retcode = RY2_Write(hndl, block_index, stri)
             If retcode < 0 Then
@@ -172,8 +172,8 @@ Partial Public Class _Default
             List1.Items.Add("Open rockey2  UID:" & uid & Hex(retcode))
             hndl = retcode
 
-            seed = InputBox("Input,Please input Read  block index(0-4)")
-            block_index = Val(seed)
+            stri = InputBox("Input,Please input Read  block index(0-4)")
+            block_index = Val(stri)
             ' The string is filled with 512 null characters before the call, matching the
             ' buffer512 parameter, so the library has a buffer of that size to write into. Any
             ' unfilled positions stay as nulls in the logged text.
